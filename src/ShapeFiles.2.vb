@@ -150,8 +150,8 @@ Partial Public Class ShapeFiles
         Dim Result As Boolean = False
         Dim ConsResult As Boolean
         Dim ConsBracket As Short = CShort(Nothing)
-        ' Joiner from the last same-depth step; starts at 0 and decides how a bracketed group is
-        ' merged into Result.
+        ' Joiner that stands before the current condition; at the start of a bracketed group it
+        ' decides how the group is merged into Result.
         Dim ConsJoiner As Short = CShort(Nothing)
         Dim STemp As String = Nothing
         Dim SInGroup As String = Nothing
@@ -227,17 +227,15 @@ Partial Public Class ShapeFiles
                 ReDim Preserve aSource(Sources)
                 ReDim Preserve SourceCon(Sources), SourceLev(Sources)
                 aSource(Sources) = ResolveSQLFromText(SourceIn, InputLine)
+                SourceLev(Sources) = CurrentBracket
             End If
-            ' A joiner is stored against the condition before it, together with the depth current
-            ' when the joiner is read.
+            ' A joiner is stored against the condition before it.
             If Left(FindInQuery, 5) = " AND " Then
                 FindInQuery = Right(FindInQuery, Len(FindInQuery) - 5)
                 SourceCon(Sources) = 1
-                SourceLev(Sources) = CurrentBracket
             ElseIf Left(FindInQuery, 4) = " OR " Then
                 FindInQuery = Right(FindInQuery, Len(FindInQuery) - 4)
                 SourceCon(Sources) = 2
-                SourceLev(Sources) = CurrentBracket
             ElseIf Left(FindInQuery, 1) = "(" Then
                 FindInQuery = Right(FindInQuery, Len(FindInQuery) - 1)
                 CurrentBracket = CShort(CurrentBracket + 1)
@@ -246,19 +244,17 @@ Partial Public Class ShapeFiles
                 CurrentBracket = CShort(CurrentBracket - 1)
             End If
         Loop
-        ' The last condition has no joiner after it, so only its depth is filled in, using the
-        ' depth reached at the end of the query.
-        SourceLev(Sources) = CurrentBracket
 
         ' At least one condition is needed: aSource starts with only index 0, so a query yielding
         ' none makes this index out of range and throws.
         Result = aSource(1)
 
-        ' Conditions at the same depth as the previous one are folded into Result strictly left to
-        ' right, with no precedence of AND over OR, so A OR B AND C is evaluated as (A OR B) AND
-        ' C.
+        ' Conditions at the same depth as the previous one, or back at a lower depth after a
+        ' group, are folded into Result strictly left to right, with no precedence of AND over
+        ' OR, so A OR B AND C is evaluated as (A OR B) AND C.
         For ConsSource = 2 To Sources
-            If SourceLev(ConsSource) = SourceLev(ConsSource - 1) Then
+            ConsJoiner = SourceCon(ConsSource - 1)
+            If SourceLev(ConsSource) <= SourceLev(ConsSource - 1) Then
                 ' Only changes that can alter the value are applied: a true result falls to False
                 ' when a false condition follows AND, and a false result rises to True when a true
                 ' condition follows OR.
@@ -273,9 +269,8 @@ Partial Public Class ShapeFiles
                         Result = True
                     End If
                 End If
-                ConsJoiner = SourceCon(ConsSource - 1)
             Else
-                ' At a change of depth, the following conditions that share the new depth are
+                ' Where the depth rises, the following conditions that share the new depth are
                 ' folded separately into ConsResult by the same rule, with ConsSource advanced
                 ' inside this loop as they are consumed.
                 ConsResult = aSource(ConsSource)
@@ -298,12 +293,15 @@ Partial Public Class ShapeFiles
                     End If
                     ConsSource = CShort(ConsSource + 1)
                 Loop
-                ' The group joins Result through ConsJoiner: with joiner 1 a false Result becomes
-                ' True if the group is true, and a true Result takes the group's value; any other
-                ' joiner leaves Result as it was.
+                ' Step back to the group's last condition, so the For loop's own step goes on with
+                ' the condition after the group.
+                ConsSource = CShort(ConsSource - 1)
+                ' The group joins Result through ConsJoiner: with OR (2) a false Result becomes
+                ' True if the group is true, and with AND (1) a true Result takes the group's
+                ' value; otherwise Result stays as it was.
                 If Not Result Then
                     If ConsResult Then
-                        If ConsJoiner = 1 Then
+                        If ConsJoiner = 2 Then
                             Result = True
                         End If
                     End If
@@ -457,7 +455,7 @@ Partial Public Class ShapeFiles
     ''' Mmax into the header of both the main and index files. Both files are opened read-write with
     ''' sharing allowed.
     ''' </summary>
-    Private Sub CalcMBRofShape(ByVal ShapeFileName As String)
+    Public Sub CalcMBRofShape(ByVal ShapeFileName As String)
         Dim RecordLength As Integer
         Dim NumDoub(7) As Byte
         Dim FileLength As Integer

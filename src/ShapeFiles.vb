@@ -185,10 +185,10 @@ Partial Public Class ShapeFiles
                 mvarTestValue = RTrim(mvarDataString)
 
             Case ShapeFileField.enumFieldTypes.Number
-                ' IN and LIKE keep the literal as text so the list or pattern can be taken apart
-                ' later. Other operators read it with Val, which stops at the first character it
-                ' cannot use.
-                If Not mvarOperator = "IN" And Not mvarOperator = "LIKE" Then
+                ' IN, NOT IN, LIKE and NOT LIKE keep the literal as text so the list or pattern can
+                ' be taken apart later. Other operators read it with Val, which stops at the first
+                ' character it cannot use.
+                If Not mvarOperator Like "*IN" And Not mvarOperator Like "*LIKE" Then
                     mvarValue = Val(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
                 Else
                     mvarValue = Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1))))
@@ -201,11 +201,11 @@ Partial Public Class ShapeFiles
                     ' separately and joined.
                     If InStr(mvarDataString, mvardbfDelimiter) > 0 Then
                         ' Example with ',' as the delimiter: -12,5 gives Val(-12) = -12 and a sign
-                        ' of Val(-1) = -1. The fraction 5 has one digit after the delimiter,
-                        ' giving 0.5, so the result is -12 + -1 * 0.5 = -12.5. Taking the sign
-                        ' from the first two characters makes the fraction negative along with a
-                        ' negative whole part.
-                        mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + System.Math.Sign(Val(Left(mvarDataString, 2))) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
+                        ' of -1 from the leading minus. The fraction 5 has one digit after the
+                        ' delimiter, giving 0.5, so the result is -12 + -1 * 0.5 = -12.5. Taking
+                        ' the sign from the first character makes the fraction negative along with
+                        ' a negative whole part, also when that part is 0 as in -0,5.
+                        mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + IIf(Left(mvarDataString, 1) = "-", -1, 1) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
                     Else
                         mvarTestValue = Val(mvarDataString)
                     End If
@@ -242,8 +242,8 @@ Partial Public Class ShapeFiles
 
             Case ShapeFileField.enumFieldTypes.DateTime
                 ' The literal is converted with CDate, so the formats it accepts follow the
-                ' current culture.
-                mvarValue = CDate(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
+                ' current culture. IS NULL and NOT IS NULL have no literal.
+                If Not mvarOperator Like "*IS NULL" Then mvarValue = CDate(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
 
                 If mvarDataString <> Nothing Then
                     ' A stored date whose digits read as zero is treated as blank and becomes
@@ -319,13 +319,13 @@ Partial Public Class ShapeFiles
                         mvarDecimals = Val(Right(mvarValue, Len(mvarValue) - InStr(UCase(mvarValue), "E")))
                         mvarValue = Left(mvarValue, InStr(UCase(mvarValue), "E") - 1)
                         If InStr(mvarValue, mvarDbfDelimiter) > 0 Then
-                            mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + System.Math.Sign(Val(Left(mvarValue, 2))) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
+                            mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + IIf(Left(mvarValue, 1) = "-", -1, 1) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
                         Else
                             mvarValue = Val(mvarValue)
                         End If
                         If mvarDecimals > 0 Then mvarValue = mvarValue * 10 ^ mvarDecimals
                     ElseIf InStr(mvarValue, mvarDbfDelimiter) > 0 Then
-                        mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + System.Math.Sign(Val(Left(mvarValue, 2))) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
+                        mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + IIf(Left(mvarValue, 1) = "-", -1, 1) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
                     Else
                         mvarValue = Val(mvarValue)
                     End If
@@ -337,14 +337,14 @@ Partial Public Class ShapeFiles
 
                         mvarDataString = Left(mvarDataString, InStr(UCase(mvarDataString), "E") - 1)
                         If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
-                            mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + System.Math.Sign(Val(Left(mvarDataString, 2))) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
+                            mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + IIf(Left(mvarDataString, 1) = "-", -1, 1) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
                         Else
                             mvarTestValue = Val(mvarDataString)
                         End If
                         If mvarDecimals > 0 Then mvarTestValue = CDbl(mvarDataString) * 10 ^ mvarDecimals
                     Else
                         If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
-                            mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + System.Math.Sign(Val(Left(mvarDataString, 2))) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
+                            mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + IIf(Left(mvarDataString, 1) = "-", -1, 1) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
                         Else
                             mvarTestValue = Val(mvarDataString)
                         End If
@@ -359,6 +359,9 @@ Partial Public Class ShapeFiles
         '** Test Value now contains the actual value in the .dbf
         '** for the field in the shape file
         '** mvarValue now contains the type converted value contained in the value
+
+        ' A blank value (DBNull) matches IS NULL alone; every other operator gives no match.
+        If IsDBNull(mvarTestValue) And mvarOperator <> "IS NULL" Then Return False
 
         Select Case UCase(mvarOperator)
             Case "="
@@ -510,7 +513,7 @@ Partial Public Class ShapeFiles
                     End If
                 Loop
 
-                If mvarStatement = True Then
+                If mvarStatement = False Then
                     mvarSubPos = Trim(mvarSubPos)
 
                     If Left(mvarSubPos, 1) = "'" Then
