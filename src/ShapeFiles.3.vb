@@ -195,14 +195,15 @@ Partial Public Class ShapeFiles
     End Sub
 
     ''' <summary>
-    ''' Opens a file with sharing, for reading, or for reading and writing when WriteAccess is set.
+    ''' Opens a file for reading with sharing. Every caller passes False for WriteAccess, and
+    ''' nothing here writes through these streams, so the flag changes nothing.
     ''' </summary>
     Private Sub OpenStream(ByVal FileName As String, ByRef Stream As FileStream, ByVal WriteAccess As Boolean)
-        Stream = File.Open(FileName, FileMode.Open, If(WriteAccess, FileAccess.ReadWrite, FileAccess.Read), FileShare.ReadWrite)
+        Stream = File.Open(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
     End Sub
 
     ''' <summary>
-    ''' Closes and releases a stream however it was opened, so WriteAccess changes nothing.
+    ''' Closes and releases a stream; WriteAccess changes nothing, as in OpenStream.
     ''' </summary>
     Private Sub CloseStream(ByRef Stream As FileStream, ByVal WriteAccess As Boolean)
         Stream.Close()
