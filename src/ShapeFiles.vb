@@ -38,6 +38,7 @@ Partial Public Class ShapeFiles
         ' Operator text found in the condition. It is used both to split the condition into field
         ' name and literal and to choose the comparison at the end.
         Dim mvarOperator As String
+        Dim mvarOperatorStart As Integer
         ' Literal from the condition after conversion to the field's type. For IN and LIKE on
         ' Number fields it stays as text.
         Dim mvarValue As Object
@@ -136,9 +137,12 @@ Partial Public Class ShapeFiles
         Else
             mvarString = Nothing
         End If
+        ' A word operator is found with the space before it, so IN is not taken from a field name
+        ' such as PIN.
+        mvarOperatorStart = IIf(mvarOperator Like "[A-Z]*", InStr(vString, " " & mvarOperator) + 1, InStr(vString, mvarOperator))
 
         '** Find left value
-        mvarString = Trim(Left(vString, InStr(vString, mvarOperator) - 1))
+        mvarString = Trim(Left(vString, mvarOperatorStart - 1))
 
         '** Remove brackets if they are there (for memo field support)
         If Left(mvarString, 1) = "[" And Right(mvarString, 1) = "]" Then
@@ -172,7 +176,7 @@ Partial Public Class ShapeFiles
                 ' The text after the operator is Len(vString) minus the operator's end position.
                 ' In NAME = 'Smith' (14 characters, operator at 6, width 1) that is the last 8
                 ' characters, trimmed to 'Smith'.
-                mvarValue = Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1))))
+                mvarValue = Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1))))
 
                 '* Remove any quotes around the string
                 If Left(mvarValue, 1) = "'" Or Left(mvarValue, 1) = """" Then
@@ -189,9 +193,9 @@ Partial Public Class ShapeFiles
                 ' be taken apart later. Other operators read it with Val, which stops at the first
                 ' character it cannot use.
                 If Not mvarOperator Like "*IN" And Not mvarOperator Like "*LIKE" Then
-                    mvarValue = Val(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
+                    mvarValue = Val(Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1)))))
                 Else
-                    mvarValue = Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1))))
+                    mvarValue = Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1))))
                 End If
 
                 '** v2.1 Mods for 'locale' aware decimal separator
@@ -217,7 +221,7 @@ Partial Public Class ShapeFiles
 
             Case ShapeFileField.enumFieldTypes.Logical
                 '*** Field = value
-                Select Case UCase(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
+                Select Case UCase(Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1)))))
                     ' TRUE, T, YES and Y in any letter case give True. Every other literal,
                     ' including FALSE, gives False.
                     Case "TRUE"
@@ -232,9 +236,9 @@ Partial Public Class ShapeFiles
                         mvarValue = False
                 End Select
 
-                ' The stored value counts as True when it is Y, y, T or t. N, n, F, f and ? all
-                ' give False.
-                If InStr("YyTt", mvarDataString) > 0 Then
+                ' The stored value counts as True when it is Y, y, T or t. N, n, F, f, ? and blank
+                ' all give False.
+                If mvarDataString <> Nothing And InStr("YyTt", mvarDataString) > 0 Then
                     mvarTestValue = True
                 Else
                     mvarTestValue = False
@@ -243,7 +247,7 @@ Partial Public Class ShapeFiles
             Case ShapeFileField.enumFieldTypes.DateTime
                 ' The literal is converted with CDate, so the formats it accepts follow the
                 ' current culture. IS NULL and NOT IS NULL have no literal.
-                If Not mvarOperator Like "*IS NULL" Then mvarValue = CDate(Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1)))))
+                If Not mvarOperator Like "*IS NULL" Then mvarValue = CDate(Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1)))))
 
                 If mvarDataString <> Nothing Then
                     ' A stored date whose digits read as zero is treated as blank and becomes
@@ -257,7 +261,7 @@ Partial Public Class ShapeFiles
                             ' With mvarInternationalData set, the eight digits are read as day,
                             ' month, year (DDMMYYYY); otherwise they are read as year, month, day
                             ' (YYYYMMDD). Either way the parts are rebuilt as day, English month
-                            ' name and year for CDate.
+                            ' name and year, read with the invariant culture.
                             mvarDecimalLocaleDate = Left(mvarDataString, 2) & " "
                             mvarDate = Val(Mid(mvarDataString, 3, 2))
                             mvarYear = Right(mvarDataString, 4)
@@ -294,14 +298,14 @@ Partial Public Class ShapeFiles
                             Case 12
                                 mvarMonth = mvarDecimalLocaleDate & "December "
                         End Select
-                        mvarTestValue = CDate(mvarMonth & mvarYear)
+                        mvarTestValue = Date.Parse(mvarMonth & mvarYear, Globalization.CultureInfo.InvariantCulture)
                     End If
                 Else
                     mvarTestValue = System.DBNull.Value
                 End If
 
             ' The literal and the stored text are parsed the same way: any E exponent is split
-            ' off, the mantissa is read with the delimiter-aware method, and a positive exponent
+            ' off, the mantissa is read with the delimiter-aware method, and a nonzero exponent
             ' scales the mantissa by a power of ten.
             Case ShapeFileField.enumFieldTypes.Float
                 ' Exponent appears in middle of number.
@@ -309,7 +313,7 @@ Partial Public Class ShapeFiles
                 '** Two standard number formats exist (i.e. value or value & E (& decimals) including negatives)
 
                 If mvarDataString <> Nothing Then
-                    mvarValue = Trim(Right(vString, Len(vString) - (InStr(vString, mvarOperator) + (Len(mvarOperator) - 1))))
+                    mvarValue = Trim(Right(vString, Len(vString) - (mvarOperatorStart + (Len(mvarOperator) - 1))))
 
                     ' v2.1 Check for exponent character... not Val then!
                     If InStr(UCase(mvarValue), "E") > 0 Then
@@ -323,7 +327,7 @@ Partial Public Class ShapeFiles
                         Else
                             mvarValue = Val(mvarValue)
                         End If
-                        If mvarDecimals > 0 Then mvarValue = mvarValue * 10 ^ mvarDecimals
+                        If mvarDecimals <> 0 Then mvarValue = mvarValue * 10 ^ mvarDecimals
                     ElseIf InStr(mvarValue, mvarDbfDelimiter) > 0 Then
                         mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + IIf(Left(mvarValue, 1) = "-", -1, 1) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
                     Else
@@ -341,7 +345,7 @@ Partial Public Class ShapeFiles
                         Else
                             mvarTestValue = Val(mvarDataString)
                         End If
-                        If mvarDecimals > 0 Then mvarTestValue = CDbl(mvarDataString) * 10 ^ mvarDecimals
+                        If mvarDecimals <> 0 Then mvarTestValue = mvarTestValue * 10 ^ mvarDecimals
                     Else
                         If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
                             mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + IIf(Left(mvarDataString, 1) = "-", -1, 1) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))

@@ -42,17 +42,20 @@ Public Class ShapeFilesTests
         ' Record 5, also Bristol, is deleted and never matches.
         Assert.Equal({1, 2}, Matches("towns", "name like 'B%'"))
         Assert.Empty(Matches("towns", "NAME = 'York'"))
+        Assert.Equal({2, 3}, Matches("parcels", "PIN IN (2, 3)"))
     End Sub
 
     <Fact>
     Public Sub EachFieldTypeIsComparedAsItsType()
         Assert.Equal({3}, Matches("towns", "NAME = 'Carlisle'"))
         Assert.Equal({3, 4}, Matches("towns", "ID >= 3"))
+        ' CAPITAL of record 3 is blank.
         Assert.Equal({1, 4}, Matches("towns", "CAPITAL = Y"))
         Assert.Equal({1, 3}, Matches("towns", "FOUNDED < 1800-01-01"))
-        ' AREA holds 110.5, 0.75 and 1.035E+03: a fraction below 1 and an exponent.
+        ' AREA holds 1105.000E-01, 0.75 and 1.0350E+03: a fraction below 1 and exponents.
         Assert.Equal({1, 2, 3}, Matches("towns", "AREA > 0.5"))
         Assert.Equal({3}, Matches("towns", "AREA > 1.0E3"))
+        Assert.Empty(Matches("towns", "AREA < 1.0E-2"))
     End Sub
 
     <Fact>
@@ -85,6 +88,7 @@ Public Class ShapeFilesTests
         Assert.Equal({1, 2}, Matches("towns", "(ID = 2 OR ID = 3) AND POP > 10 OR NAME = 'Bristol'"))
         Assert.Equal({1, 2}, Matches("towns", "ID = 1 OR (NAME = 'Brandon' OR NAME = 'Carlisle') AND POP > 10"))
         Assert.Equal({1}, Matches("towns", "NAME = 'Derby' OR ID = 1 AND POP > 0"))
+        Assert.Empty(Matches("towns", "ID = 9 AND (NAME = 'Bristol' OR ID = 3)"))
     End Sub
 
     <Fact>
@@ -108,6 +112,20 @@ Public Class ShapeFilesTests
     Public Sub CalcMBRofShapeTakesZAndMWherePresent()
         ' Polygon 1 has Z 3 to 7 and M 10 to 30; polygon 2 has Z -2 to 4 and no M.
         Assert.Equal({-1, 0, 6, 4, -2, 7, 10, 30}, Bounds("heights"))
+    End Sub
+
+    <Fact>
+    Public Sub FloatsAndDatesAreReadTheSameUnderAnyCulture()
+        Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Try
+            ' German reads 1.0350 as 10350, and the Saudi culture reads no English month name.
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Assert.Equal({1, 2, 3}, Matches("towns", "AREA < 2000"))
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("ar-SA")
+            Assert.Equal({4}, Matches("towns", "FOUNDED IS NULL"))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>
