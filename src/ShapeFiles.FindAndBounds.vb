@@ -6,7 +6,6 @@
 ' name and a decimal separator. CalcMBRofShape separately walks every record through the index
 ' file and rewrites the X, Y, Z and M bounds in the headers of both the main and index files.
 Imports System.IO
-Imports Microsoft.VisualBasic.Compatibility
 
 Partial Public Class ShapeFiles
     Implements IDisposable

@@ -4,10 +4,7 @@
 ' the widths of the fields listed before it in mvarShapeFields. The field's slice of the record
 ' and the literal after the operator are then both converted according to the field type, so that
 ' the final comparison works on values of the same kind. Only one condition is handled per call.
-Imports System.io
-
 Partial Public Class ShapeFiles
-    Implements IDisposable
 
 
 #Region "Query Functions"
