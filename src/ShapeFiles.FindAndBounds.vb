@@ -67,7 +67,7 @@ Partial Public Class ShapeFiles
     ''' derives record offsets from them, so they must hold the open table's layout before any find.
     ''' </summary>
     Private dbfHeaderLength As Short
-    Private dbfRecordlength As Short
+    Private dbfRecordLength As Short
 #End Region
 
 
@@ -327,11 +327,11 @@ Partial Public Class ShapeFiles
         OpenStream(mvarShapeDBF, DataFile, False)
 
         'Calculate Recordstart
-        RecordStart = dbfHeaderLength + dbfRecordlength * (RecordNumber - 1)
+        RecordStart = dbfHeaderLength + dbfRecordLength * (RecordNumber - 1)
         DataFile.Seek(RecordStart, SeekOrigin.Begin)
-        ' An upper bound of length - 1 gives exactly dbfRecordlength bytes.
-        ReDim aRecord(dbfRecordlength - 1)
-        DataFile.Read(aRecord, 0, dbfRecordlength)
+        ' An upper bound of length - 1 gives exactly dbfRecordLength bytes.
+        ReDim aRecord(dbfRecordLength - 1)
+        DataFile.Read(aRecord, 0, dbfRecordLength)
 
         Buffer = ByteArrayToString(aRecord)
 

@@ -84,7 +84,7 @@ Partial Public Class ShapeFiles
         DataFile.Read(Header, 0, 32)
         mvarShapeCount = BitConverter.ToInt32(Header, 4)
         dbfHeaderLength = BitConverter.ToInt16(Header, 8)
-        dbfRecordlength = BitConverter.ToInt16(Header, 10)
+        dbfRecordLength = BitConverter.ToInt16(Header, 10)
         mvarLanguage = CType(Header(29), eLanguage)
         mvarDbfDelimiter = SetDelimiter(mvarLanguage)
 

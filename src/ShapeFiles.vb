@@ -31,7 +31,7 @@ Partial Public Class ShapeFiles
         '           : command to find the operators.
         '---------------------------------------------------------------------------------------
         '
-        Dim mvarString As String
+        Dim mvarFieldName As String
         ' Operator text found in the condition. It is used both to split the condition into field
         ' name and literal and to choose the comparison at the end.
         Dim mvarOperator As String
@@ -48,30 +48,30 @@ Partial Public Class ShapeFiles
         Dim mvarPosition As Short
         ' Running total of the widths of the fields before the matched one, which is the
         ' zero-based start of its data in vData.
-        Dim mvarFieldSize As Short
+        Dim mvarFieldStart As Short
         ' Holds the two day digits and a trailing space while a stored date is rebuilt.
-        Dim mvarDecimalLocaleDate As String
-        Dim mvarDecimals As Short
+        Dim mvarDay As String
+        Dim mvarExponent As Short
         ' Holds the month number read from a stored date.
-        Dim mvarDate As Short
-        Dim mvarMonth As String
+        Dim mvarMonthNumber As Short
+        Dim mvarDayMonth As String
         Dim mvarYear As String
 
-        mvarString = Nothing
+        mvarFieldName = Nothing
         mvarValue = System.DBNull.Value
         mvarTestValue = System.DBNull.Value
         mvarDataString = Nothing
-        mvarDecimalLocaleDate = Nothing
+        mvarDay = Nothing
 
         mvarPosition = 0
-        mvarFieldSize = 0
-        mvarDecimals = 0
-        mvarMonth = Nothing
-        mvarDate = 0
+        mvarFieldStart = 0
+        mvarExponent = 0
+        mvarDayMonth = Nothing
+        mvarMonthNumber = 0
         mvarOperator = Nothing
 
         Dim mvarSubString As String
-        Dim mvarSubPos As String
+        Dim mvarSubList As String
 
         ' Inverted match flag: True means no match yet. Positive operators clear it on a match,
         ' NOT operators start it at False and set it on a match, and the function returns its
@@ -132,21 +132,21 @@ Partial Public Class ShapeFiles
         ElseIf InStr(vString, " IS NULL") > 0 Then
             mvarOperator = "IS NULL"
         Else
-            mvarString = Nothing
+            mvarFieldName = Nothing
         End If
         ' A word operator is found with the space before it, so IN is not taken from a field name
         ' such as PIN.
         mvarOperatorStart = IIf(mvarOperator Like "[A-Z]*", InStr(vString, " " & mvarOperator) + 1, InStr(vString, mvarOperator))
 
         '** Find left value
-        mvarString = Trim(Left(vString, mvarOperatorStart - 1))
+        mvarFieldName = Trim(Left(vString, mvarOperatorStart - 1))
 
         '** Remove brackets if they are there (for memo field support)
-        If Left(mvarString, 1) = "[" And Right(mvarString, 1) = "]" Then
+        If Left(mvarFieldName, 1) = "[" And Right(mvarFieldName, 1) = "]" Then
             ' The field name is the trimmed text before the operator. In NAME = 'Smith' the = is
             ' at position 6, so the first 5 characters give NAME. Surrounding square brackets are
             ' then dropped, so [NOTES] and NOTES name the same field.
-            mvarString = Mid(mvarString, 2, Len(mvarString) - 2)
+            mvarFieldName = Mid(mvarFieldName, 2, Len(mvarFieldName) - 2)
         End If
 
         '** Find start position of the field
@@ -155,19 +155,19 @@ Partial Public Class ShapeFiles
 
         For mvarPosition = 1 To mvarShapeFields.Count
             ' Widths of the fields before the match are accumulated. For fields ID (width 5) and
-            ' NAME (width 20), a query on NAME exits with mvarFieldSize 5, and the data is read
+            ' NAME (width 20), a query on NAME exits with mvarFieldStart 5, and the data is read
             ' from vData position 6 for 20 characters, then trimmed.
-            If mvarShapeFields.Item(mvarPosition).FieldName = mvarString Then Exit For
-            mvarFieldSize = mvarFieldSize + mvarShapeFields.Item(mvarPosition).FieldSize
+            If mvarShapeFields.Item(mvarPosition).FieldName = mvarFieldName Then Exit For
+            mvarFieldStart = mvarFieldStart + mvarShapeFields.Item(mvarPosition).FieldSize
         Next
 
         '* Get the value out
 
-        mvarDataString = Trim(Mid(vData, mvarFieldSize + 1, mvarShapeFields.Item(mvarPosition).FieldSize))
+        mvarDataString = Trim(Mid(vData, mvarFieldStart + 1, mvarShapeFields.Item(mvarPosition).FieldSize))
 
         ' The field type decides how both the literal and the record text are converted. Field
         ' types not listed here leave both values as DBNull.
-        Select Case mvarShapeFields.Item(mvarString).FieldType
+        Select Case mvarShapeFields.Item(mvarFieldName).FieldType
 
             Case ShapeFileField.enumFieldTypes.Character
                 ' The text after the operator is Len(vString) minus the operator's end position.
@@ -200,7 +200,7 @@ Partial Public Class ShapeFiles
                     ' Val only accepts a period as the decimal separator. When the stored number
                     ' contains mvarDbfDelimiter, the whole and fractional parts are therefore read
                     ' separately and joined.
-                    If InStr(mvarDataString, mvardbfDelimiter) > 0 Then
+                    If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
                         ' Example with ',' as the delimiter: -12,5 gives Val(-12) = -12 and a sign
                         ' of -1 from the leading minus. The fraction 5 has one digit after the
                         ' delimiter, giving 0.5, so the result is -12 + -1 * 0.5 = -12.5. Taking
@@ -259,43 +259,43 @@ Partial Public Class ShapeFiles
                             ' month, year (DDMMYYYY); otherwise they are read as year, month, day
                             ' (YYYYMMDD). Either way the parts are rebuilt as day, English month
                             ' name and year, read with the invariant culture.
-                            mvarDecimalLocaleDate = Left(mvarDataString, 2) & " "
-                            mvarDate = Val(Mid(mvarDataString, 3, 2))
+                            mvarDay = Left(mvarDataString, 2) & " "
+                            mvarMonthNumber = Val(Mid(mvarDataString, 3, 2))
                             mvarYear = Right(mvarDataString, 4)
                         Else
-                            mvarDecimalLocaleDate = Right(mvarDataString, 2) & " "
-                            mvarDate = Val(Mid(mvarDataString, 5, 2))
+                            mvarDay = Right(mvarDataString, 2) & " "
+                            mvarMonthNumber = Val(Mid(mvarDataString, 5, 2))
                             mvarYear = Left(mvarDataString, 4)
                         End If
 
                         ' The month number selects the month name that follows the day text.
-                        Select Case mvarDate
+                        Select Case mvarMonthNumber
                             Case 1
-                                mvarMonth = mvarDecimalLocaleDate & "January "
+                                mvarDayMonth = mvarDay & "January "
                             Case 2
-                                mvarMonth = mvarDecimalLocaleDate & "February "
+                                mvarDayMonth = mvarDay & "February "
                             Case 3
-                                mvarMonth = mvarDecimalLocaleDate & "March "
+                                mvarDayMonth = mvarDay & "March "
                             Case 4
-                                mvarMonth = mvarDecimalLocaleDate & "April "
+                                mvarDayMonth = mvarDay & "April "
                             Case 5
-                                mvarMonth = mvarDecimalLocaleDate & "May "
+                                mvarDayMonth = mvarDay & "May "
                             Case 6
-                                mvarMonth = mvarDecimalLocaleDate & "June "
+                                mvarDayMonth = mvarDay & "June "
                             Case 7
-                                mvarMonth = mvarDecimalLocaleDate & "July "
+                                mvarDayMonth = mvarDay & "July "
                             Case 8
-                                mvarMonth = mvarDecimalLocaleDate & "August "
+                                mvarDayMonth = mvarDay & "August "
                             Case 9
-                                mvarMonth = mvarDecimalLocaleDate & "September "
+                                mvarDayMonth = mvarDay & "September "
                             Case 10
-                                mvarMonth = mvarDecimalLocaleDate & "October "
+                                mvarDayMonth = mvarDay & "October "
                             Case 11
-                                mvarMonth = mvarDecimalLocaleDate & "November "
+                                mvarDayMonth = mvarDay & "November "
                             Case 12
-                                mvarMonth = mvarDecimalLocaleDate & "December "
+                                mvarDayMonth = mvarDay & "December "
                         End Select
-                        mvarTestValue = Date.Parse(mvarMonth & mvarYear, Globalization.CultureInfo.InvariantCulture)
+                        mvarTestValue = Date.Parse(mvarDayMonth & mvarYear, Globalization.CultureInfo.InvariantCulture)
                     End If
                 Else
                     mvarTestValue = System.DBNull.Value
@@ -317,14 +317,14 @@ Partial Public Class ShapeFiles
                         ' Example: 1.5E3 gives exponent 3 from the text after E and mantissa 1.5,
                         ' so the value becomes 1.5 * 10 ^ 3 = 1500. With '.' as the delimiter, the
                         ' mantissa 1.5 is read as 1 + 1 * 5 * 10 ^ -1.
-                        mvarDecimals = Val(Right(mvarValue, Len(mvarValue) - InStr(UCase(mvarValue), "E")))
+                        mvarExponent = Val(Right(mvarValue, Len(mvarValue) - InStr(UCase(mvarValue), "E")))
                         mvarValue = Left(mvarValue, InStr(UCase(mvarValue), "E") - 1)
                         If InStr(mvarValue, mvarDbfDelimiter) > 0 Then
                             mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + IIf(Left(mvarValue, 1) = "-", -1, 1) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
                         Else
                             mvarValue = Val(mvarValue)
                         End If
-                        If mvarDecimals <> 0 Then mvarValue = mvarValue * 10 ^ mvarDecimals
+                        If mvarExponent <> 0 Then mvarValue = mvarValue * 10 ^ mvarExponent
                     ElseIf InStr(mvarValue, mvarDbfDelimiter) > 0 Then
                         mvarValue = Val(Left(mvarValue, InStr(mvarValue, mvarDbfDelimiter) - 1)) + IIf(Left(mvarValue, 1) = "-", -1, 1) * Val(Right(mvarValue, (Len(mvarValue)) - InStr(mvarValue, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarValue) - InStr(mvarValue, mvarDbfDelimiter)))
                     Else
@@ -334,7 +334,7 @@ Partial Public Class ShapeFiles
                     ' The stored text goes through the same exponent and delimiter handling as the
                     ' literal, so the two compare as numbers.
                     If InStr(UCase(mvarDataString), "E") > 0 Then
-                        mvarDecimals = Val(Right(mvarDataString, Len(mvarDataString) - InStr(UCase(mvarDataString), "E")))
+                        mvarExponent = Val(Right(mvarDataString, Len(mvarDataString) - InStr(UCase(mvarDataString), "E")))
 
                         mvarDataString = Left(mvarDataString, InStr(UCase(mvarDataString), "E") - 1)
                         If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
@@ -342,7 +342,7 @@ Partial Public Class ShapeFiles
                         Else
                             mvarTestValue = Val(mvarDataString)
                         End If
-                        If mvarDecimals <> 0 Then mvarTestValue = mvarTestValue * 10 ^ mvarDecimals
+                        If mvarExponent <> 0 Then mvarTestValue = mvarTestValue * 10 ^ mvarExponent
                     Else
                         If InStr(mvarDataString, mvarDbfDelimiter) > 0 Then
                             mvarTestValue = Val(Left(mvarDataString, InStr(mvarDataString, mvarDbfDelimiter) - 1)) + IIf(Left(mvarDataString, 1) = "-", -1, 1) * Val(Right(mvarDataString, (Len(mvarDataString)) - InStr(mvarDataString, mvarDbfDelimiter))) * 10 ^ (-(Len(mvarDataString) - InStr(mvarDataString, mvarDbfDelimiter)))
@@ -428,13 +428,13 @@ Partial Public Class ShapeFiles
             Case "IN"
                 ' The literal is the bracketed list, for example ('A', 'B', 'C'). Mid drops the
                 ' first and last characters, leaving 'A', 'B', 'C'.
-                mvarSubPos = Mid(mvarValue, 2, (Len(mvarValue)) - 2)
+                mvarSubList = Mid(mvarValue, 2, (Len(mvarValue)) - 2)
                 ' Each pass takes the text before the next comma as one item and keeps the rest. A
                 ' quote of either kind is removed from each end of the item before it is compared
                 ' with the record value.
-                Do While InStr(mvarSubPos, ",") > 0
-                    mvarSubString = Trim(Left(mvarSubPos, InStr(mvarSubPos, ",") - 1))
-                    mvarSubPos = Right(mvarSubPos, (Len(mvarSubPos)) - InStr(mvarSubPos, ","))
+                Do While InStr(mvarSubList, ",") > 0
+                    mvarSubString = Trim(Left(mvarSubList, InStr(mvarSubList, ",") - 1))
+                    mvarSubList = Right(mvarSubList, (Len(mvarSubList)) - InStr(mvarSubList, ","))
 
                     If Left(mvarSubString, 1) = "'" Then
                         mvarSubString = Right$(mvarSubString, Len(mvarSubString) - 1)
@@ -458,39 +458,39 @@ Partial Public Class ShapeFiles
                     End If
                 Loop
 
-                ' The last item has no comma after it, so it is still in mvarSubPos after the loop
+                ' The last item has no comma after it, so it is still in mvarSubList after the loop
                 ' and is checked only when no earlier item matched. For (1, 2, 3) the loop checks
                 ' 1 and 2, and this block checks 3.
                 If mvarStatement = True Then
-                    mvarSubPos = Trim(mvarSubPos)
+                    mvarSubList = Trim(mvarSubList)
 
-                    If Left(mvarSubPos, 1) = "'" Then
-                        mvarSubPos = Right(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Left(mvarSubList, 1) = "'" Then
+                        mvarSubList = Right(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Right(mvarSubPos, 1) = "'" Then
-                        mvarSubPos = Left(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Right(mvarSubList, 1) = "'" Then
+                        mvarSubList = Left(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Left(mvarSubPos, 1) = """" Then
-                        mvarSubPos = Right(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Left(mvarSubList, 1) = """" Then
+                        mvarSubList = Right(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Right(mvarSubPos, 1) = """" Then
-                        mvarSubPos = Left(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Right(mvarSubList, 1) = """" Then
+                        mvarSubList = Left(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If mvarTestValue = mvarSubPos Then mvarStatement = False
+                    If mvarTestValue = mvarSubList Then mvarStatement = False
                 End If
 
             Case "NOT IN"
                 ' Mirror of IN: starts at False and is set True when a listed item matches, so the
                 ' negated result is False for listed values.
                 mvarStatement = False
-                mvarSubPos = Mid(mvarValue, 2, (Len(mvarValue)) - 2)
-                Do While InStr(mvarSubPos, ",") > 0
-                    mvarSubString = Trim(Left(mvarSubPos, InStr(mvarSubPos, ",") - 1))
-                    mvarSubPos = Right(mvarSubPos, (Len(mvarSubPos)) - InStr(mvarSubPos, ","))
+                mvarSubList = Mid(mvarValue, 2, (Len(mvarValue)) - 2)
+                Do While InStr(mvarSubList, ",") > 0
+                    mvarSubString = Trim(Left(mvarSubList, InStr(mvarSubList, ",") - 1))
+                    mvarSubList = Right(mvarSubList, (Len(mvarSubList)) - InStr(mvarSubList, ","))
 
                     If Left(mvarSubString, 1) = "'" Then
                         mvarSubString = Right$(mvarSubString, Len(mvarSubString) - 1)
@@ -515,25 +515,25 @@ Partial Public Class ShapeFiles
                 Loop
 
                 If mvarStatement = False Then
-                    mvarSubPos = Trim(mvarSubPos)
+                    mvarSubList = Trim(mvarSubList)
 
-                    If Left(mvarSubPos, 1) = "'" Then
-                        mvarSubPos = Right(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Left(mvarSubList, 1) = "'" Then
+                        mvarSubList = Right(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Right(mvarSubPos, 1) = "'" Then
-                        mvarSubPos = Left(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Right(mvarSubList, 1) = "'" Then
+                        mvarSubList = Left(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Left(mvarSubPos, 1) = """" Then
-                        mvarSubPos = Right(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Left(mvarSubList, 1) = """" Then
+                        mvarSubList = Right(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If Right(mvarSubPos, 1) = """" Then
-                        mvarSubPos = Left(mvarSubPos, Len(mvarSubPos) - 1)
+                    If Right(mvarSubList, 1) = """" Then
+                        mvarSubList = Left(mvarSubList, Len(mvarSubList) - 1)
                     End If
 
-                    If mvarTestValue = mvarSubPos Then mvarStatement = True
+                    If mvarTestValue = mvarSubList Then mvarStatement = True
                 End If
 
             Case "IS NULL"
