@@ -145,13 +145,13 @@ Partial Public Class ShapeFiles
         ' depth recorded for it.
         Dim aSource(0) As Boolean
         Dim FindInQuery As String
-        Dim CurrentBracket As Short = CShort(Nothing)
+        Dim CurrentBracket As Short
         Dim Result As Boolean = False
         Dim ConsResult As Boolean
-        Dim ConsBracket As Short = CShort(Nothing)
+        Dim ConsBracket As Short
         ' Joiner that stands before the current condition; at the start of a bracketed group it
         ' decides how the group is merged into Result.
-        Dim ConsJoiner As Short = CShort(Nothing)
+        Dim ConsJoiner As Short
         Dim STemp As String = Nothing
         Dim SInGroup As String = Nothing
         Dim Temp As String = Nothing
@@ -222,7 +222,7 @@ Partial Public Class ShapeFiles
             ' Only non-empty text counts as a condition; the gap between ) and a following joiner
             ' yields nothing here.
             If Len(SourceIn) > 0 Then
-                Sources = CShort(Sources + 1)
+                Sources = Sources + 1
                 ReDim Preserve aSource(Sources)
                 ReDim Preserve SourceCon(Sources), SourceLev(Sources)
                 aSource(Sources) = ResolveSQLFromText(SourceIn, InputLine)
@@ -237,10 +237,10 @@ Partial Public Class ShapeFiles
                 SourceCon(Sources) = 2
             ElseIf Left(FindInQuery, 1) = "(" Then
                 FindInQuery = Right(FindInQuery, Len(FindInQuery) - 1)
-                CurrentBracket = CShort(CurrentBracket + 1)
+                CurrentBracket = CurrentBracket + 1
             ElseIf Left(FindInQuery, 1) = ")" Then
                 FindInQuery = Right(FindInQuery, Len(FindInQuery) - 1)
-                CurrentBracket = CShort(CurrentBracket - 1)
+                CurrentBracket = CurrentBracket - 1
             End If
         Loop
 
@@ -274,7 +274,7 @@ Partial Public Class ShapeFiles
                 ' inside this loop as they are consumed.
                 ConsResult = aSource(ConsSource)
                 ConsBracket = SourceLev(ConsSource)
-                ConsSource = CShort(ConsSource + 1)
+                ConsSource = ConsSource + 1
                 Do While ConsSource <= Sources
                     If SourceLev(ConsSource) <> ConsBracket Then
                         Exit Do
@@ -290,11 +290,11 @@ Partial Public Class ShapeFiles
                             ConsResult = True
                         End If
                     End If
-                    ConsSource = CShort(ConsSource + 1)
+                    ConsSource = ConsSource + 1
                 Loop
                 ' Step back to the group's last condition, so the For loop's own step goes on with
                 ' the condition after the group.
-                ConsSource = CShort(ConsSource - 1)
+                ConsSource = ConsSource - 1
                 ' The group joins Result through ConsJoiner: with OR (2) a false Result becomes
                 ' True if the group is true, and with AND (1) a true Result takes the group's
                 ' value; otherwise Result stays as it was.
@@ -352,7 +352,7 @@ Partial Public Class ShapeFiles
     ''' </summary>
     Private Function ByteArrayToString(ByRef ByteArray As Byte()) As String
 
-        Dim i As String
+        Dim i As Integer
 
         ByteArrayToString = System.Text.Encoding.GetEncoding(GetCodePageName(mvarLanguage)).GetString(ByteArray)
 
@@ -545,7 +545,7 @@ Partial Public Class ShapeFiles
 
 
         For RecordNumber = 1 To ShapeCount
-            RecordStart = CInt(100 + (RecordNumber - 1) * 8)
+            RecordStart = 100 + (RecordNumber - 1) * 8
 
             ActIdxStream.Seek(RecordStart, SeekOrigin.Begin)
             ActIdxStream.Read(NumInt32, 0, 4)
@@ -721,12 +721,12 @@ Partial Public Class ShapeFiles
             ' The shapefile format treats any M below -10^38 as no data, so such values become
             ' DBNull and are later written as 0.
             If Not IsDBNull(CurMinM_Shape) Then
-                If CurMinM_Shape < CDbl(-1.0E+38) Then
+                If CurMinM_Shape < -1.0E+38 Then
                     CurMinM_Shape = DBNull.Value
                 End If
             End If
             If Not IsDBNull(CurMaxM_Shape) Then
-                If CurMaxM_Shape < CDbl(-1.0E+38) Then
+                If CurMaxM_Shape < -1.0E+38 Then
                     CurMaxM_Shape = DBNull.Value
                 End If
             End If
@@ -750,13 +750,13 @@ Partial Public Class ShapeFiles
             Else
                 ' Later non-null records widen the bounds through Min and Max, which for M receive
                 ' Objects that may hold DBNull.
-                MinX_Shape = CType(Min(CurMinX_Shape, MinX_Shape), Double)
-                MaxX_Shape = CType(Max(CurMaxX_Shape, MaxX_Shape), Double)
-                MinY_Shape = CType(Min(CurMinY_Shape, MinY_Shape), Double)
-                MaxY_Shape = CType(Max(CurMaxY_Shape, MaxY_Shape), Double)
+                MinX_Shape = Min(CurMinX_Shape, MinX_Shape)
+                MaxX_Shape = Max(CurMaxX_Shape, MaxX_Shape)
+                MinY_Shape = Min(CurMinY_Shape, MinY_Shape)
+                MaxY_Shape = Max(CurMaxY_Shape, MaxY_Shape)
 
-                MinZ_Shape = CType(Min(CurMinZ_Shape, MinZ_Shape), Double)
-                MaxZ_Shape = CType(Max(CurMaxZ_Shape, MaxZ_Shape), Double)
+                MinZ_Shape = Min(CurMinZ_Shape, MinZ_Shape)
+                MaxZ_Shape = Max(CurMaxZ_Shape, MaxZ_Shape)
 
                 MinM_Shape = Min(CurMinM_Shape, MinM_Shape)
                 MaxM_Shape = Max(CurMaxM_Shape, MaxM_Shape)
